@@ -21,7 +21,7 @@ Public Class JSON
             currVal = currVal.GetKnownObjectAsDictionary()(jsonNodes(i))
         Next
 
-        If Not currVal.GetKnownObjectAsDictionary().ContainsKey(jsonNodes(jsonNodes.Length - 1)) Then
+        If currVal.ValueType <> JSONValue.JSONValueType.Object OrElse Not currVal.GetKnownObjectAsDictionary().ContainsKey(jsonNodes(jsonNodes.Length - 1)) Then
             Return New JSONRval(Nothing, False)
         End If
 
@@ -365,7 +365,7 @@ Public Class JSONStreamer
                 Case JSONStreamer.Comma
                     pStream.Read()
                 Case Else
-                    Throw New Exception("Expected , or }")
+                    Throw New Exception("Expected , or ]")
             End Select
         Loop
     End Function
