@@ -380,7 +380,7 @@ Public Class JSONStreamer
         Dim number As Double
         Try
             digitString = ReadToEndOfDigits(pStream)
-            number = Double.Parse(digitString)
+            number = Double.Parse(digitString, Globalization.CultureInfo.InvariantCulture)
             ReadJSONNumber = number
         Catch ex As Exception
         End Try

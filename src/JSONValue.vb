@@ -71,16 +71,17 @@ Public Class JSONValue
         End Sub
 
         ''' <summary>
-        ''' Throws a plain Exception if the ToString text cannot be parsed back as a Double.
-        ''' That same ToString text is what gets written.
+        ''' Throws a plain Exception if the value is NaN or infinite, which JSON cannot hold.
+        ''' Otherwise writes the invariant-culture ToString text.
         ''' </summary>
         Public Sub WriteJSON(pStream As System.IO.StreamWriter)
             Try
-                Dim num As Double = Double.Parse(Value.ToString)
+                Dim num As Double = Double.Parse(Value.ToString(Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture)
+                If Not Double.IsFinite(num) Then Throw New ArgumentException()
             Catch ex As Exception
                 Throw New Exception("Unable to parse numeric value.")
             End Try
-            pStream.Write(Value.ToString)
+            pStream.Write(Value.ToString(Globalization.CultureInfo.InvariantCulture))
         End Sub
 
     End Class

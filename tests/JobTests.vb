@@ -23,6 +23,13 @@ Public Class JobTests
             Assert.Empty(a(2).GetKnownArrayAsList())
             Assert.Empty(d("o").GetKnownObjectAsDictionary()("k").GetKnownObjectAsDictionary())
         Next
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Try
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Assert.Equal(12.5, JSON.DecodeFromStr("{""n"":12.5}")("n").GetKnownDouble())
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 
     <Theory>
@@ -64,6 +71,14 @@ Public Class JobTests
         Dim sampleText = JSON.EncodeToStr(JSON.DecodeFromStr(Sample))
         Assert.Equal(sampleText, JSON.EncodeToStr(JSON.DecodeFromStr(sampleText)))
         Assert.Equal("{}", JSON.EncodeToStr(New Dictionary(Of String, JSONValue)))
+        Assert.ThrowsAny(Of Exception)(Function() JSON.EncodeToStr(New Dictionary(Of String, JSONValue) From {{"n", New JSONValue(Double.NaN)}}))
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Try
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Assert.Equal(expected, JSON.EncodeToStr(d))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
