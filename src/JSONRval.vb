@@ -7,12 +7,12 @@ Public Class JSON
     ''' in its parent. Then the last key is looked up, and its value must be of kind pJsonType. Any
     ''' miss returns Found = False with Rval Nothing.
     ''' </summary>
-    Public Shared Function GetValueOf(ByVal pPath As String, ByVal JSONRval As Dictionary(Of String, JSONValue), ByVal pJsonType As JSONValue.JSONValueType) As JSONRval
+    Public Shared Function GetValueOf(ByVal pPath As String, ByVal pDict As Dictionary(Of String, JSONValue), ByVal pJsonType As JSONValue.JSONValueType) As JSONRval
         Dim currVal As JSONValue
         ' Keys that contain '/' cannot be reached by a path. An empty path becomes the single key
         ' "".
         Dim jsonNodes As String() = pPath.Split(New Char(0) {"/"c})
-        currVal = New JSONValue(JSONRval)
+        currVal = New JSONValue(pDict)
 
         For i As Integer = 0 To jsonNodes.Length - 2
             If currVal.ValueType <> JSONValue.JSONValueType.Object OrElse Not currVal.GetKnownObjectAsDictionary().ContainsKey(jsonNodes(i)) Then
@@ -183,14 +183,14 @@ Public Class JSONStreamer
     Private Shared ReadOnly Backspace As Char = Microsoft.VisualBasic.ControlChars.Back
     Private Shared ReadOnly Formfeed As Char = Microsoft.VisualBasic.ControlChars.FormFeed
     Private Shared ReadOnly Linefeed As Char = Microsoft.VisualBasic.ControlChars.Lf
-    Private Shared ReadOnly NewLine As Char = Microsoft.VisualBasic.ControlChars.VerticalTab
+    Private Shared ReadOnly VerticalTab As Char = Microsoft.VisualBasic.ControlChars.VerticalTab
     Private Shared ReadOnly CarriageReturn As Char = Microsoft.VisualBasic.ControlChars.Cr
     Private Shared ReadOnly Tab As Char = Microsoft.VisualBasic.ControlChars.Tab
     Private Shared ReadOnly OpenCBracket As Char = "{".ToCharArray()(0)
     Private Shared ReadOnly CloseCBracket As Char = "}".ToCharArray()(0)
     Private Shared ReadOnly OpenSqBracket As Char = "[".ToCharArray()(0)
     Private Shared ReadOnly CloseSqBracket As Char = "]".ToCharArray()(0)
-    Private Shared ReadOnly Colen As Char = ":".ToCharArray()(0)
+    Private Shared ReadOnly Colon As Char = ":".ToCharArray()(0)
     Private Shared ReadOnly Comma As Char = ",".ToCharArray()(0)
     Private Shared ReadOnly cFalse As Char() = "false".ToCharArray()
     Private Shared ReadOnly cTrue As Char() = "true".ToCharArray()
@@ -217,8 +217,8 @@ Public Class JSONStreamer
     End Sub
 
     Public Function WriteJSONData(ByVal pJSONObject As JSONObject) As String
-        Dim sw As New System.IO.MemoryStream
-        Dim myWrtr As New System.IO.StreamWriter(sw)
+        Dim memStream As New System.IO.MemoryStream
+        Dim myWrtr As New System.IO.StreamWriter(memStream)
         Dim jstr As String
         Try
             pJSONObject.WriteJSON(myWrtr, New Indenter)
@@ -226,12 +226,12 @@ Public Class JSONStreamer
             ' would miss the tail.
             myWrtr.Flush()
             ' Rewinds so the reader starts at the first byte written.
-            sw.Position = 0
-            Dim sr As New System.IO.StreamReader(sw)
+            memStream.Position = 0
+            Dim sr As New System.IO.StreamReader(memStream)
             Try
                 jstr = sr.ReadToEnd
             Catch ex As Exception
-                sw.Close()
+                memStream.Close()
                 Throw ex
             End Try
         Catch ex As Exception
@@ -270,7 +270,7 @@ Public Class JSONStreamer
                 chars.Add("\"c)
                 chars.Add("t"c)
             ' A vertical tab is written as \n, so it reads back as a line feed.
-            Case JSONStreamer.Linefeed, JSONStreamer.NewLine
+            Case JSONStreamer.Linefeed, JSONStreamer.VerticalTab
                 chars.Add("\"c)
                 chars.Add("n"c)
             Case JSONStreamer.Backslash
@@ -426,7 +426,7 @@ Public Class JSONStreamer
 
         Do While True
             Dim aKey As String = ReadJSONString(pStream).GetKnownString()
-            SkipWhiteSpaceTo(pStream, JSONStreamer.Colen)
+            SkipWhiteSpaceTo(pStream, JSONStreamer.Colon)
             pStream.Read()
             Dim aValue As JSONValue = ReadJSONValue(pStream)
 
@@ -589,9 +589,9 @@ Public Class JSONStreamer
         SkipWhiteSpaceTo(pStream, JSONStreamer.Quote)
         Do While pStream.Peek >= 0
             Dim aChar As Char = ChrW(pStream.Read())
-            Dim shouldSkipct As Boolean = False
-            If isSkiipChar(aChar) Then
-                shouldSkipct = True
+            Dim shouldSkipChar As Boolean = False
+            If isSkipChar(aChar) Then
+                shouldSkipChar = True
             End If
 
             If index = 0 Then
@@ -608,8 +608,8 @@ Public Class JSONStreamer
                     Case "u"c
                         aChar = Me.decodeEscapedUnicodeChar(pStream)
                         aEscChar = True
-                        If isSkiipChar(aChar) Then
-                            shouldSkipct = True
+                        If isSkipChar(aChar) Then
+                            shouldSkipChar = True
                         End If
                     Case "n"c
                         aChar = JSONStreamer.Linefeed
@@ -618,17 +618,17 @@ Public Class JSONStreamer
                     Case "r"c
                         aChar = JSONStreamer.CarriageReturn
                     Case "f"c
-                        shouldSkipct = True
+                        shouldSkipChar = True
                         aChar = JSONStreamer.Formfeed
                     Case "b"c
-                        shouldSkipct = True
+                        shouldSkipChar = True
                         aChar = JSONStreamer.Backspace
                 End Select
 
                 If Not aEscChar AndAlso Not JSONStreamer.isControlChar(aChar) Then
                     Throw New Exception("String contains backslach without a following control character.")
                 Else
-                    If (Not shouldSkipct) Then
+                    If (Not shouldSkipChar) Then
                         myStrChars.Add(aChar)
                     End If
                     getCharFromEscChar = False
@@ -639,7 +639,7 @@ Public Class JSONStreamer
             ElseIf aChar = JSONStreamer.Quote Then
                 Dim value As JSONValue = New JSONValue(New String(myStrChars.ToArray()))
                 Return value
-            ElseIf (Not shouldSkipct) Then
+            ElseIf (Not shouldSkipChar) Then
                 myStrChars.Add(aChar)
             End If
             index += 1
@@ -647,7 +647,7 @@ Public Class JSONStreamer
         Throw New Exception("End of file reached.")
     End Function
 
-    Private Function isSkiipChar(ByVal c As Char) As Boolean
+    Private Function isSkipChar(ByVal c As Char) As Boolean
         If (Not Char.IsControl(c) OrElse c = JSONStreamer.CarriageReturn OrElse c = JSONStreamer.Linefeed OrElse c = JSONStreamer.Tab) Then
             Return False
         End If
