@@ -161,17 +161,13 @@ Public Class JSONObject
     End Sub
 
     Public Overrides Function ToString() As String
-        Dim encodedJSON As String = ""
         Dim JSONstreamer As New JSONStreamer()
-        encodedJSON = JSONstreamer.WriteJSONData(Me)
-        Return encodedJSON
+        Return JSONstreamer.WriteJSONData(Me)
     End Function
 
     Public Shared Function Parse(ByVal s As string) As JSONObject
-        Dim dco as JSONObject = nothing
         Dim JSONstreamer As New JSONStreamer()
-        dco = New JSONObject(JSONstreamer.ReadJSONData(s))
-        Return dco
+        Return New JSONObject(JSONstreamer.ReadJSONData(s))
     End Function
 End Class
 
@@ -377,11 +373,9 @@ Public Class JSONStreamer
     Private Function ReadJSONNumber(ByVal pStream As System.IO.StringReader) As Double
         ReadJSONNumber = 0.0
         Dim digitString As String
-        Dim number As Double
         Try
             digitString = ReadToEndOfDigits(pStream)
-            number = Double.Parse(digitString, Globalization.CultureInfo.InvariantCulture)
-            ReadJSONNumber = number
+            ReadJSONNumber = Double.Parse(digitString, Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
         End Try
 
@@ -519,8 +513,7 @@ Public Class JSONStreamer
             index += 1
         Loop
         Dim escapeInt As Integer = Integer.Parse(New String(cEscapeUniChar), Globalization.NumberStyles.HexNumber)
-        Dim escapeChar As Char = ChrW(escapeInt)
-        Return escapeChar
+        Return ChrW(escapeInt)
     End Function
 
     ''' <summary>
@@ -637,8 +630,7 @@ Public Class JSONStreamer
             ElseIf aChar = JSONStreamer.Backslash Then
                 getCharFromEscChar = True
             ElseIf aChar = JSONStreamer.Quote Then
-                Dim value As JSONValue = New JSONValue(New String(myStrChars.ToArray()))
-                Return value
+                Return New JSONValue(New String(myStrChars.ToArray()))
             ElseIf (Not shouldSkipChar) Then
                 myStrChars.Add(aChar)
             End If
