@@ -469,14 +469,14 @@ Public Class JSONStreamer
                 Return ReadJSONObject(pStream)
             Case JSONStreamer.OpenSqBracket
                 Return ReadJSONArray(pStream)
-            Case "t".ToCharArray()(0)
+            Case JSONStreamer.cTrue(0)
                 Return ReadJSONTrue(pStream)
-            Case "f".ToCharArray()(0)
+            Case JSONStreamer.cFalse(0)
                 Return ReadJSONFalse(pStream)
-            Case "n".ToCharArray()(0)
+            Case JSONStreamer.cNull(0)
                 Return ReadJSONNull(pStream)
             Case Else
-                If Char.IsDigit(aChar) OrElse aChar = "-".ToCharArray()(0) OrElse aChar = ".".ToCharArray()(0) Then
+                If Char.IsDigit(aChar) OrElse aChar = "-".ToCharArray()(0) OrElse aChar = JSONStreamer.cPeriod Then
                     Return New JSONValue(ReadJSONNumber(pStream))
                 End If
                 Throw New Exception("Unexpected character: " & aChar.ToString())
