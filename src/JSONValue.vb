@@ -75,12 +75,9 @@ Public Class JSONValue
         ''' Otherwise writes the invariant-culture ToString text.
         ''' </summary>
         Public Sub WriteJSON(pStream As System.IO.StreamWriter)
-            Try
-                Dim num As Double = Double.Parse(Value.ToString(Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture)
-                If Not Double.IsFinite(num) Then Throw New ArgumentException()
-            Catch ex As Exception
+            If Not Double.IsFinite(Value) Then
                 Throw New Exception("Unable to parse numeric value.")
-            End Try
+            End If
             pStream.Write(Value.ToString(Globalization.CultureInfo.InvariantCulture))
         End Sub
 
