@@ -14,18 +14,12 @@ Public Class JSON
         Dim jsonNodes As String() = pPath.Split(New Char(0) {"/"c})
         currVal = New JSONValue(pDict)
 
-        For i As Integer = 0 To jsonNodes.Length - 2
+        For i As Integer = 0 To jsonNodes.Length - 1
             If currVal.ValueType <> JSONValue.JSONValueType.Object OrElse Not currVal.GetKnownObjectAsDictionary().ContainsKey(jsonNodes(i)) Then
                 Return New JSONRval(Nothing, False)
             End If
             currVal = currVal.GetKnownObjectAsDictionary()(jsonNodes(i))
         Next
-
-        If currVal.ValueType <> JSONValue.JSONValueType.Object OrElse Not currVal.GetKnownObjectAsDictionary().ContainsKey(jsonNodes(jsonNodes.Length - 1)) Then
-            Return New JSONRval(Nothing, False)
-        End If
-
-        currVal = currVal.GetKnownObjectAsDictionary()(jsonNodes(jsonNodes.Length - 1))
 
         If currVal.ValueType <> pJsonType Then
             Return New JSONRval(Nothing, False)
