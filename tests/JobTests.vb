@@ -23,10 +23,15 @@ Public Class JobTests
             Assert.Empty(a(2).GetKnownArrayAsList())
             Assert.Empty(d("o").GetKnownObjectAsDictionary()("k").GetKnownObjectAsDictionary())
         Next
+        InGermanCulture(Sub() Assert.Equal(12.5, JSON.DecodeFromStr("{""n"":12.5}")("n").GetKnownDouble()))
+    End Sub
+
+    ' Numbers must not follow the current culture, whose decimal separator here is a comma.
+    Private Shared Sub InGermanCulture(check As Action)
         Dim culture = Globalization.CultureInfo.CurrentCulture
         Try
             Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Assert.Equal(12.5, JSON.DecodeFromStr("{""n"":12.5}")("n").GetKnownDouble())
+            check()
         Finally
             Globalization.CultureInfo.CurrentCulture = culture
         End Try
@@ -72,13 +77,7 @@ Public Class JobTests
         Assert.Equal(sampleText, JSON.EncodeToStr(JSON.DecodeFromStr(sampleText)))
         Assert.Equal("{}", JSON.EncodeToStr(New Dictionary(Of String, JSONValue)))
         Assert.ThrowsAny(Of Exception)(Function() JSON.EncodeToStr(New Dictionary(Of String, JSONValue) From {{"n", New JSONValue(Double.NaN)}}))
-        Dim culture = Globalization.CultureInfo.CurrentCulture
-        Try
-            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Assert.Equal(expected, JSON.EncodeToStr(d))
-        Finally
-            Globalization.CultureInfo.CurrentCulture = culture
-        End Try
+        InGermanCulture(Sub() Assert.Equal(expected, JSON.EncodeToStr(d)))
     End Sub
 
     <Fact>
